@@ -1,4 +1,4 @@
-Imports System.Security.Cryptography
+Imports X509Certificates = System.Security.Cryptography.X509Certificates
 
 Public Class cl_EET
     Protected prx_Trzba As Xml.Linq.XDocument

@@ -632,6 +632,9 @@ Public Class cl_SoapWss
 
         ' Get the XML signature.
         Dim xmlDigitalSignature As XmlElement = SignedXml.GetXml()
+
+        ' Append the element to the signed document.
+        doc.AppendChild(doc.OwnerDocument.ImportNode(xmlDigitalSignature, True))
     End Sub
 
     Public Shared Function VerifyXmlFile(ByVal Name As String) As Boolean
