@@ -1,9 +1,15 @@
 #!/bin/bash
-# Builds both projects and the tests, then runs the tests under Mono (Xvfb for the windows).
+# Makes the stand-in certificates, builds both projects, the stand-in service and the tests, starts the stand-in,
+# runs the tests under Mono (Xvfb for the windows) and stops the stand-in.
 set -eo pipefail
 cd "$(dirname "$0")/.."
+bash stubs/certs.sh
+dotnet build stubs/EetService/EetService.vbproj -nologo -v q
 dotnet build tests/Tests.vbproj -nologo -v q
-export MONO_IOMAP=all
+export MONO_IOMAP=all EET_STUB_PROXY=http://127.0.0.1:${EET_STUB_PORT:=18443}
+mono stubs/EetService/bin/Debug/net48/EetService.exe $EET_STUB_PORT > tests/bin/stand-in.log 2>&1 &
+trap "kill $!" EXIT
+for i in $(seq 50); do (echo > /dev/tcp/127.0.0.1/$EET_STUB_PORT) 2>/dev/null && break; sleep 0.2; done
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 log=$(mktemp)
 rc=0
