@@ -236,6 +236,7 @@ Public Class cl_EET
         Dim lx_Fault As Xml.Linq.XElement
 
         md_Eet.sp_ZapisLog("Odeslání tržby z účtenky: " & prx_Data.Attribute("porad_cis").Value & " s částkou: " & prx_Data.Attribute("celk_trzba").Value)
+        prb_Ok = False
 
         ' The header gets a fresh timestamp and UUID on every send, and it is filled in before
         ' signing so the signature covers it.
@@ -269,6 +270,7 @@ Public Class cl_EET
                 md_Eet.sp_ZapisLog(ls_Msg, "", True)
             ElseIf lx_Reply.Descendants(prns_Trzba + "Potvrzeni").Count >= 1 Then
                 'OK
+                prb_Ok = True
                 If lx_Reply.Descendants(prns_Trzba + "Varovani").Count >= 1 Then
                     'with warning
 

@@ -24,6 +24,7 @@ Public Class cl_Konfig
          If Not value.Equals(prb_Typ) Then
             prb_Typ = value
             prs_VydCert = IIf(prb_Typ, My.Resources.IssuerPlayground, My.Resources.IssuerProdukce)
+            prs_EetUri = IIf(prb_Typ, My.Resources.URIPlayground, My.Resources.URIProdukce)
             prb_Zapis = True
          End If
       End Set

@@ -453,6 +453,7 @@ Public Class cl_SoapWss
             '# Porovnani DigestValue a vypocteneho HASHE
             lb_Valid = (ls_Signed = lxr_DigValue.Elements(ln_DigestValue)(0).Value)
             If Not lb_Valid Then
+                prb_IsErrSign = True
                 prs_ErrorMsg += IIf(Not prs_ErrorMsg Is Nothing, vbCrLf, "")
                 prs_ErrorMsg += "Odpověď zprávy neodpovídá zaslanému kontrolnímu součtu."
             End If
