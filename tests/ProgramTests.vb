@@ -16,21 +16,21 @@ Public Class ProgramTests
     Public Shared Function RunEetSic(ByVal as_Input As String, Optional ByVal as_Proxy As String = Nothing) As XDocument
         File.WriteAllText(Path.Combine(Dir, "in.xml"), as_Input)
         File.Delete(Path.Combine(Dir, "out.xml"))
-        Dim li_LogLen As Integer = mf_Log().Length
+        Dim li_LogLen As Integer = LogText().Length
         Dim lx_Start As New ProcessStartInfo("mono", "EetSic.exe -in in.xml -od out.xml") With {.WorkingDirectory = Dir, .UseShellExecute = False}
         lx_Start.EnvironmentVariables("http_proxy") = If(as_Proxy, Proxy)
         lx_Start.EnvironmentVariables("MONO_IOMAP") = "all"
         Using lx_Proc As Process = Process.Start(lx_Start)
             Assert.True(lx_Proc.WaitForExit(120000), "EetSic.exe did not end")
         End Using
-        RunLog = mf_Log().Substring(li_LogLen)
+        RunLog = LogText().Substring(li_LogLen)
         Return XDocument.Load(Path.Combine(Dir, "out.xml"))
     End Function
 
     ''' <summary>What the last RunEetSic added to Logs/Eet.log.</summary>
     Public Shared RunLog As String
 
-    Private Shared Function mf_Log() As String
+    Public Shared Function LogText() As String
         Dim ls_Log As String = Path.Combine(Dir, "Logs", "Eet.log")
         Return If(File.Exists(ls_Log), File.ReadAllText(ls_Log), "")
     End Function

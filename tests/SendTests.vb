@@ -117,8 +117,7 @@ Public Class SendTests
         WebRequest.RegisterPrefix("https://pg.eet.cz", New TamperingRequest())
         Dim lcl_Eet As cl_EET = mf_NewEet("<Data xmlns=""" & ns.NamespaceName & """ " & ProgramTests.DataAttrs & " />")
         lcl_Eet.sp_CountKK()
-        Dim ls_Log As String = Path.Combine(ProgramTests.Dir, "Logs", "Eet.log")
-        Dim li_LogLen As Integer = File.ReadAllText(ls_Log).Length
+        Dim li_LogLen As Integer = ProgramTests.LogText().Length
         TamperingRequest.Active = True
         Try
             lcl_Eet.sp_SendTrzba()
@@ -126,7 +125,7 @@ Public Class SendTests
             TamperingRequest.Active = False
         End Try
         Assert.True(lcl_Eet.pp_IsErr)
-        Dim ls_New As String = File.ReadAllText(ls_Log).Substring(li_LogLen)
+        Dim ls_New As String = ProgramTests.LogText().Substring(li_LogLen)
         Assert.Contains("ERR ET-0021  Platnost přijaté zprávy nebyla ověřena.", ls_New)
         Assert.Contains("Odpověď zprávy neodpovídá zaslanému kontrolnímu součtu.", ls_New)
         Assert.DoesNotContain("byla úspěšně přijata", ls_New)
