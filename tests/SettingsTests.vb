@@ -1,6 +1,7 @@
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Windows.Forms
 Imports eet
+Imports Microsoft.Win32
 Imports Xunit
 
 ''' <summary>The settings window and the certificate choice, with the objects that Main hands the window.</summary>
@@ -60,6 +61,15 @@ Public Class SettingsTests
         Assert.True(lcl_Konf.pp_Mod)
         Assert.Equal(9, lcl_Konf.pp_TimeOut)
         Assert.Equal("7E7E0001", lcl_Konf.pp_SNCert)
+    End Sub
+
+    <Fact>
+    Public Sub KonfigWindow_CancelWithNoSavedSerial_ClosesAndSavesNoSerial()
+        Registry.CurrentUser.DeleteSubKeyTree(md_Eet.CS_RegKey, False)
+        Dim lx_Form As EetSic.Frm_Konfig = mf_OpenKonfig()
+        mf_Control(Of Button)(lx_Form, "bt_Cancel").PerformClick()
+        Assert.True(lx_Form.IsDisposed)
+        Assert.Null(New cl_Konfig().pp_SNCert)
     End Sub
 
     <Fact>

@@ -47,7 +47,7 @@ Public Class cl_Konfig
          Return prs_SNCert
       End Get
       Set(ByVal value As String)
-         If Not value.Equals(prs_SNCert) Then
+         If Not String.Equals(value, prs_SNCert) Then
             prs_SNCert = value
             prb_Zapis = True
          End If
