@@ -20,11 +20,21 @@ done
 openssl req -x509 -newkey rsa:2048 -nodes -keyout ca.key -out ca.pem -days 3650 -subj "/C=CZ/O=Stub EET/CN=EET - CA 1 Playground" \
     -addext "basicConstraints=critical,CA:TRUE" -addext "keyUsage=critical,keyCertSign,cRLSign" 2>/dev/null
 issue() { # name subject serial extensions
-    openssl req -newkey rsa:2048 -nodes -keyout "$1.key" -out "$1.csr" -subj "$2" 2>/dev/null
+    [ -f "$1.key" ] && key="-key $1.key" || key="-newkey rsa:2048 -nodes -keyout $1.key"
+    openssl req -new $key -out "$1.csr" -subj "$2" 2>/dev/null
     printf "$4" > "$1.ext"
     openssl x509 -req -in "$1.csr" -CA ca.pem -CAkey ca.key -set_serial "$3" -days 400 -extfile "$1.ext" -out "$1.pem" 2>/dev/null
     openssl pkcs12 -export -legacy -in "$1.pem" -inkey "$1.key" -out "$1.p12" -passout pass:$pass
 }
+full() { # privateExponent 256 bytes, exponent1, exponent2 and coefficient 128 bytes each
+    local l=($(openssl rsa -in "$1" -traditional -outform der 2>/dev/null | openssl asn1parse -inform der \
+        | sed -n 's/.*l= *\([0-9]*\) prim: INTEGER.*/\1/p'))
+    [ "${l[3]}" -ge 256 ] && [ "${l[6]}" -ge 128 ] && [ "${l[7]}" -ge 128 ] && [ "${l[8]}" -ge 128 ]
+}
+# Mono hands a taxpayer key on with its parts padded to full length and drops it if one is shorter: make it again.
+for t in taxpayer1 taxpayer2; do
+    until openssl genrsa -out $t.key 2048 2>/dev/null && full $t.key; do :; done
+done
 issue taxpayer1 "/C=CZ/O=Stub EET/CN=CZ1212121218" 0x7E7E0001 "keyUsage=critical,digitalSignature,nonRepudiation\n"
 issue taxpayer2 "/C=CZ/O=Stub EET/CN=CZ00000019" 0x7E7E0002 "keyUsage=critical,digitalSignature,nonRepudiation\n"
 issue tls "/C=CZ/O=Stub EET/CN=pg.eet.cz" 0x7E7E0010 "subjectAltName=DNS:pg.eet.cz,DNS:prod.eet.cz\nextendedKeyUsage=serverAuth\n"
