@@ -60,6 +60,7 @@ Public Class LibraryTests
         Dim lcl_Konf As New cl_Konfig()
         Assert.False(lcl_Konf.pp_Typ)
         Assert.Equal("EET - CA 1", lcl_Konf.pp_VydCert)
+        Assert.Null(lcl_Konf.pp_PswCert)
         lcl_Konf.pp_Typ = True
         lcl_Konf.pp_Mod = False
         lcl_Konf.pp_SNCert = "0A1B2C"

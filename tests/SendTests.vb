@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Security.Cryptography
+Imports System.Security.Cryptography.X509Certificates
 Imports System.Text.RegularExpressions
 Imports eet
 Imports Microsoft.Win32
@@ -58,6 +59,35 @@ Public Class SendTests
         lcl_Eet.sp_CountKK()
         Assert.True(mf_Verify(lcl_Eet, Fields.Replace("34113.00", "100.00")))
         Assert.Equal(lcl_Eet.pp_BKP, lcl_Eet.pp_Trzba.Descendants(ns + "bkp").Single().Value)
+
+        ' Without porad_cis the gap is reported instead of computed, and the registry's refusal is logged.
+        lcl_Eet = mf_NewEet("<Data " & ProgramTests.DataAttrs.Replace("porad_cis=""0/6460/ZQ42""", "") & " />")
+        Dim li_LogLen As Integer = ProgramTests.LogText().Length
+        SettingsTests.WhenShown(Sub(ax_Form) ax_Form.Close())
+        lcl_Eet.sp_CountKK()
+        lcl_Eet.sp_SendTrzba()
+        Assert.True(lcl_Eet.pp_IsErr)
+        Dim ls_New As String = ProgramTests.LogText().Substring(li_LogLen)
+        Assert.Contains("ERR ET-0010  Nejsou vyplněny všechny údaje pro výpočet PKP", ls_New)
+        Assert.Contains("nebyla přijata do Evidence tržeb", ls_New)
+    End Sub
+
+    <Fact>
+    Public Sub SoapWss_VerifyCertificateSetByCaller_IsKept_AndTheReplyMustCarryIt()
+        SaveKonf(True, "7E7E0001")
+        Dim lcl_Eet As cl_EET = mf_NewEet("<Data xmlns=""" & ns.NamespaceName & """ " & ProgramTests.DataAttrs & " />")
+        lcl_Eet.sp_CountKK()
+        lcl_Eet.sp_SendTrzba()
+        Dim ns_Wsse As XNamespace = "http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-secext-1.0.xsd"
+        Dim lc_Reply As New X509Certificate2(Convert.FromBase64String(lcl_Eet.pp_Response.Descendants(ns_Wsse + "BinarySecurityToken").Single().Value))
+        For Each lc_Preset As X509Certificate2 In {lc_Reply, lcl_Eet.pp_CertX5}
+            Dim lcl_Soap As New cl_SoapWss(lcl_Eet.pp_Trzba) With {.pp_Cert = lcl_Eet.pp_CertX5, .pp_CertVerify = lc_Preset, .pp_Url = lcl_Eet.pp_Konf.pp_EetUri, .pp_TimeOut = 20}
+            lcl_Soap.sp_SignSoap()
+            lcl_Soap.sp_CallService()
+            lcl_Soap.sp_VerifySoap()
+            Assert.Equal(lc_Preset IsNot lc_Reply, lcl_Soap.pp_IsErrSign)
+            Assert.Same(lc_Preset, lcl_Soap.pp_CertVerify)
+        Next
     End Sub
 
     <Fact>
@@ -112,7 +142,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub ReplyBodyChangedAfterSigning_IsSignError_ET0021()
+    Public Sub ReplyBodyChangedAfterSigning_IsSignError_ET0021_ErrorPageNotXml_IsCommError_ET0020()
         SaveKonf(True, "7E7E0001")
         WebRequest.RegisterPrefix("https://pg.eet.cz", New TamperingRequest())
         Dim lcl_Eet As cl_EET = mf_NewEet("<Data xmlns=""" & ns.NamespaceName & """ " & ProgramTests.DataAttrs & " />")
@@ -129,18 +159,31 @@ Public Class SendTests
         Assert.Contains("ERR ET-0021  Platnost přijaté zprávy nebyla ověřena.", ls_New)
         Assert.Contains("Odpověď zprávy neodpovídá zaslanému kontrolnímu součtu.", ls_New)
         Assert.DoesNotContain("byla úspěšně přijata", ls_New)
+
+        lcl_Eet = mf_NewEet("<Data xmlns=""" & ns.NamespaceName & """ " & ProgramTests.DataAttrs & " />")
+        lcl_Eet.sp_CountKK()
+        li_LogLen = ProgramTests.LogText().Length
+        TamperingRequest.ErrorPage = True
+        Try
+            lcl_Eet.sp_SendTrzba()
+        Finally
+            TamperingRequest.ErrorPage = False
+        End Try
+        Assert.True(lcl_Eet.pp_IsErr)
+        Assert.Contains("ERR ET-0020  Při odesílání tržby došlo k chybě.", ProgramTests.LogText().Substring(li_LogLen))
     End Sub
 
-    ''' <summary>While Active, passes the request on and changes the reply's body (its FIK) on the way back.</summary>
+    ''' <summary>While Active, passes the request on and changes the reply's body (its FIK) on the way back; while
+    ''' ErrorPage, answers with an error status and an HTML page instead.</summary>
     Private Class TamperingRequest
         Inherits WebRequest
         Implements IWebRequestCreate
-        Public Shared Active As Boolean
+        Public Shared Active, ErrorPage As Boolean
         Private mx_Inner As WebRequest
 
         Public Function CreateRequest(ByVal ax_Uri As Uri) As WebRequest Implements IWebRequestCreate.Create
             Dim lx_Inner As WebRequest = WebRequest.CreateDefault(ax_Uri)
-            Return If(Active, New TamperingRequest With {.mx_Inner = lx_Inner}, lx_Inner)
+            Return If(Active Or ErrorPage, New TamperingRequest With {.mx_Inner = lx_Inner}, lx_Inner)
         End Function
         Public Overrides Property Method As String
             Get
@@ -186,6 +229,8 @@ Public Class SendTests
             Return mx_Inner.GetRequestStream()
         End Function
         Public Overrides Function GetResponse() As WebResponse
+            If ErrorPage Then Throw New WebException("The remote server returned an error: (503) Server Unavailable.", Nothing, WebExceptionStatus.ProtocolError,
+                New TamperedResponse With {.mx_Body = New MemoryStream(Text.Encoding.UTF8.GetBytes("<html><body>Služba není dostupná.<br></body></html>"))})
             Using lx_Reader As New StreamReader(mx_Inner.GetResponse().GetResponseStream())
                 Return New TamperedResponse With {.mx_Body = New MemoryStream(Text.Encoding.UTF8.GetBytes(lx_Reader.ReadToEnd().Replace("fik=""", "fik=""0")))}
             End Using

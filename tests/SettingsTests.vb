@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Windows.Forms
 Imports eet
@@ -7,20 +8,27 @@ Imports Xunit
 ''' <summary>The settings window and the certificate choice, with the objects that Main hands the window.</summary>
 Public Class SettingsTests
 
-    ''' <summary>Once the certificate chooser is open, picks the certificate with this serial number and confirms.</summary>
-    Private Shared Sub mp_ChooseWhenAsked(ByVal as_Serial As String)
+    ''' <summary>Once a modal window (the certificate chooser, a message box) is open, hands it to the action.</summary>
+    Public Shared Sub WhenShown(ByVal ax_Action As Action(Of Form))
         Dim lx_Timer As New Timer() With {.Interval = 200}
         AddHandler lx_Timer.Tick,
             Sub()
-                Dim lx_List As ListView = Application.OpenForms.Cast(Of Form)().SelectMany(Function(f) f.Controls.OfType(Of ListView)()).FirstOrDefault()
-                If lx_List Is Nothing Then Return
+                Dim lx_Form As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal)
+                If lx_Form Is Nothing Then Return
                 lx_Timer.Stop()
-                For Each lx_Item As ListViewItem In lx_List.Items
-                    lx_Item.Selected = CType(lx_Item.Tag, X509Certificate2).SerialNumber = as_Serial
-                Next
-                lx_List.FindForm().DialogResult = DialogResult.OK
+                ax_Action(lx_Form)
             End Sub
         lx_Timer.Start()
+    End Sub
+
+    ''' <summary>Once the certificate chooser is open, picks the certificate with this serial number and confirms.</summary>
+    Private Shared Sub mp_ChooseWhenAsked(ByVal as_Serial As String)
+        WhenShown(Sub(ax_Form)
+                      For Each lx_Item As ListViewItem In ax_Form.Controls.OfType(Of ListView)().Single().Items
+                          lx_Item.Selected = CType(lx_Item.Tag, X509Certificate2).SerialNumber = as_Serial
+                      Next
+                      ax_Form.DialogResult = DialogResult.OK
+                  End Sub)
     End Sub
 
     Private Shared Function mf_Control(Of T As Control)(ByVal ax_Form As Form, ByVal as_Name As String) As T
@@ -73,12 +81,13 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub GetCert_BySavedSerial_ElseChosenAmongIssuerCertificates_AndSaved()
+    Public Sub GetCert_BySavedSerial_ElseChosenAmongIssuerCertificates_AndSaved_RefusedWithoutKey()
         SendTests.SaveKonf(True, "7E7E0002")
         Dim lcl_Cert As New cl_Cert(False) With {.pp_Konf = New cl_Konfig()}
         lcl_Cert.sp_GetCert()
         Assert.Equal("7E7E0002", lcl_Cert.pp_Cert.SerialNumber)
         Assert.True(lcl_Cert.pp_Cert.HasPrivateKey)
+        Assert.Equal("7E7E0002", New cl_Cert(True).pp_Cert.SerialNumber)
 
         SendTests.SaveKonf(True, "0BADBAD0")
         lcl_Cert = New cl_Cert(False) With {.pp_Konf = New cl_Konfig()}
@@ -86,5 +95,22 @@ Public Class SettingsTests
         lcl_Cert.sp_GetCert()
         Assert.Equal("7E7E0001", lcl_Cert.pp_Cert.SerialNumber)
         Assert.Equal("7E7E0001", New cl_Konfig().pp_SNCert)
+
+        ' The stand-in's reply-signing certificate: the playground issuer's, in the store without its key.
+        Dim ls_Log As String = LibraryTests.LogDir() & "Eet.log"
+        Dim lc_NoKey As New X509Certificate2(Path.Combine(If(Environment.GetEnvironmentVariable("EET_STUB_CERTS"), Environment.GetEnvironmentVariable("HOME") & "/.eet-stub"), "reply.pem"))
+        Dim lx_Store As New X509Store()
+        lx_Store.Open(OpenFlags.ReadWrite)
+        lx_Store.Add(lc_NoKey)
+        Try
+            SendTests.SaveKonf(True, lc_NoKey.SerialNumber)
+            WhenShown(Sub(ax_Form) ax_Form.Close())
+            lcl_Cert = New cl_Cert(True)
+        Finally
+            lx_Store.Remove(lc_NoKey)
+            lx_Store.Close()
+        End Try
+        Assert.Null(lcl_Cert.pp_Cert)
+        Assert.Contains("ERR ET-0032  Vybraný certifikát musí být nainstalován s klíčem označeným jako exportovatelný.", File.ReadAllText(ls_Log))
     End Sub
 End Class

@@ -4,7 +4,7 @@ Imports System.Security.Cryptography
 ''' <summary>Načtení certifikátu pro podepisování zpráv</summary>
 Public Class cl_Cert
    Private prc_Cert As X509Certificate2
-   Private prcl_Konf As cl_Konfig
+   Private prcl_Konf As cl_Konfig = New cl_Konfig()
 
    ''' <summary>Objekt Certifikátu</summary>
    Public ReadOnly Property pp_Cert() As X509Certificate2
@@ -49,8 +49,8 @@ Public Class cl_Cert
       End If
 
       If lc_Cert IsNot Nothing Then
-         If CType(lc_Cert.PrivateKey, RSACryptoServiceProvider).CspKeyContainerInfo.ProviderType = 24 Or
-             (Not CType(lc_Cert.PrivateKey, RSACryptoServiceProvider).CspKeyContainerInfo.ProviderType = 24 And CType(lc_Cert.PrivateKey, RSACryptoServiceProvider).CspKeyContainerInfo.Exportable) Then
+         If TypeOf lc_Cert.PrivateKey Is RSACryptoServiceProvider AndAlso (CType(lc_Cert.PrivateKey, RSACryptoServiceProvider).CspKeyContainerInfo.ProviderType = 24 Or
+             (Not CType(lc_Cert.PrivateKey, RSACryptoServiceProvider).CspKeyContainerInfo.ProviderType = 24 And CType(lc_Cert.PrivateKey, RSACryptoServiceProvider).CspKeyContainerInfo.Exportable)) Then
             prc_Cert = lc_Cert
             prcl_Konf.pp_SNCert = prc_Cert.SerialNumber
             Dim ltm_Diference As TimeSpan = prc_Cert.NotAfter - Now

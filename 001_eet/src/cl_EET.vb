@@ -171,7 +171,7 @@ Public Class cl_EET
             ls_File = md_Eet.pbs_LogAdr & md_Eet.pbs_LogFile
             ' In a new month the old log is renamed to "<name> <creation date>.log". If that name
             ' exists, " [1]", " [2]" and so on are tried until one is free.
-            If Now.Month <> IO.File.GetCreationTime(ls_File).Month Then
+            If Now.ToString("yyyy-MM") <> IO.File.GetCreationTime(ls_File).ToString("yyyy-MM") Then
                 ' The log file name must contain a dot, or Substring fails.
                 ls_FileLastName = md_Eet.pbs_LogAdr & md_Eet.pbs_LogFile.Substring(0, md_Eet.pbs_LogFile.IndexOf(".")) & IO.File.GetCreationTime(ls_File).ToString(" yyyy-MM-dd") & ".log"
                 If IO.File.Exists(ls_FileLastName) Then
@@ -225,7 +225,7 @@ Public Class cl_EET
         ' the XML. The 344 is the Base64 length of a 256-byte RSA-2048 signature (86 groups of 4
         ' characters). The 44 is 20 SHA-1 bytes as 40 hex digits plus 4 dashes.
         If (prs_PKP Is Nothing Or prs_BKP Is Nothing) OrElse (prs_PKP.Length() <> 344 OrElse prs_BKP.Length() <> 44 OrElse Not prs_PKP.Equals(prx_KonKody.Element(prx_KonKody.Name.Namespace + "pkp").Value) OrElse Not prs_BKP.Equals(prx_KonKody.Element(prx_KonKody.Name.Namespace + "bkp").Value)) Then
-            md_Eet.sp_ZapisLog("Výpočet kontrolních kódů účtenky " & prx_Data.Attribute("porad_cis").Value)
+            md_Eet.sp_ZapisLog("Výpočet kontrolních kódů účtenky " & CStr(prx_Data.Attribute("porad_cis")))
             mp_MakePKP()
             mp_MakeBKP()
         End If
@@ -235,7 +235,7 @@ Public Class cl_EET
         Dim ls_Msg As String
         Dim lx_Fault As Xml.Linq.XElement
 
-        md_Eet.sp_ZapisLog("Odeslání tržby z účtenky: " & prx_Data.Attribute("porad_cis").Value & " s částkou: " & prx_Data.Attribute("celk_trzba").Value)
+        md_Eet.sp_ZapisLog("Odeslání tržby z účtenky: " & CStr(prx_Data.Attribute("porad_cis")) & " s částkou: " & CStr(prx_Data.Attribute("celk_trzba")))
         prb_Ok = False
 
         ' The header gets a fresh timestamp and UUID on every send, and it is filled in before
@@ -263,7 +263,7 @@ Public Class cl_EET
             ' rejected.
             If lx_Reply.Descendants(prns_Trzba + "Chyba").Count >= 1 Then
                 'fault
-                ls_Msg = "Tržba účtenky " & prx_Data.Attribute("porad_cis").Value & " nebyla přijata do Evidence tržeb. Odpovědí je chybová zpráva."
+                ls_Msg = "Tržba účtenky " & CStr(prx_Data.Attribute("porad_cis")) & " nebyla přijata do Evidence tržeb. Odpovědí je chybová zpráva."
                 For Each lx_Fault In lx_Reply.Descendants(prns_Trzba + "Chyba")
                     ls_Msg = ls_Msg & vbCrLf & lx_Fault.ToString
                 Next

@@ -56,7 +56,7 @@ Public Class cl_Konfig
 
    Public Property pp_PswCert As String
       Get
-         Return mp_DecryptString(prs_PswCert)
+         Return If(prs_PswCert Is Nothing, Nothing, mp_DecryptString(prs_PswCert))
       End Get
       Set(ByVal value As String)
          If Not value.Equals(prs_PswCert) Then
@@ -118,6 +118,7 @@ Public Class cl_Konfig
       prs_PswCert = lcr_Key.GetValue("PswCert")
       pri_TimeOut = lcr_Key.GetValue("TimeOut", 2)
       prd_CertInfo = Convert.ToDateTime(lcr_Key.GetValue("CertInfo"))
+      lcr_Key.Close()
    End Sub
 
    ''' <summary>Uloží konfiguraci do registrů</summary>

@@ -340,6 +340,7 @@ Public Class cl_SoapWss
         '# Certifikaty
         Dim lax_Cert As Byte()
         Dim lb_Valid As Boolean
+        Dim lb_Preset As Boolean
         Dim ls_Cert As String
 
         '# XMLDoc a XMLDsig
@@ -389,8 +390,10 @@ Public Class cl_SoapWss
             '# Certifikat
             ls_Cert = Me.prx_Resp.Elements(ln_Envelope).Elements(ln_Header).Elements(ln_Security).Elements(ln_BinarySecurityToken)(0).Value
             lax_Cert = Convert.FromBase64String(ls_Cert)
-            Me.pro_CertVerify = New X509Certificate2(lax_Cert)
-            lb_Valid = pro_CertVerify.Verify()
+            '# Certifikat nastaveny volajicim zustava a odpoved ho musi nest, jinak se pro toto overeni vezme certifikat z odpovedi
+            lb_Preset = Me.pro_CertVerify IsNot Nothing
+            If Not lb_Preset Then Me.pro_CertVerify = New X509Certificate2(lax_Cert)
+            lb_Valid = pro_CertVerify.Verify() And pro_CertVerify.RawData.SequenceEqual(lax_Cert)
             If Not lb_Valid Then
                 prs_ErrorMsg = "Certifikát v přijaté zprávě není platný."
             End If
@@ -457,6 +460,7 @@ Public Class cl_SoapWss
                 prs_ErrorMsg += IIf(Not prs_ErrorMsg Is Nothing, vbCrLf, "")
                 prs_ErrorMsg += "Odpověď zprávy neodpovídá zaslanému kontrolnímu součtu."
             End If
+            If Not lb_Preset Then Me.pro_CertVerify = Nothing
 
         End If
     End Sub
@@ -666,7 +670,7 @@ Public Class cl_SoapWss
         Dim ls_Msg As String
         Dim lx_Request As WebRequest
         Dim lx_Stream As Stream
-        Dim lx_Response As WebResponse
+        Dim lx_Response As WebResponse = Nothing
         Dim lx_ResStream As Stream
         Dim lx_ErrResp As XDocument
 
@@ -693,8 +697,9 @@ Public Class cl_SoapWss
         Try
 
             lx_Stream = lx_Request.GetRequestStream()
-            lx_Stream.Write(lax_Msg, 0, lax_Msg.Length)
-            lx_Stream.Close()
+            Using lx_Stream
+                lx_Stream.Write(lax_Msg, 0, lax_Msg.Length)
+            End Using
 
             lx_Response = lx_Request.GetResponse()
             lx_ResStream = lx_Response.GetResponseStream
@@ -722,10 +727,15 @@ Public Class cl_SoapWss
             Me.prx_Resp.Add(New XElement("ChybaSic"))
             Me.prx_Resp.Root.SetAttributeValue("Msg", Me.prs_ErrorMsg)
             If Not lx_ResStream Is Nothing Then
-                lx_ErrResp = XDocument.Load(lx_ResStream)
-                Me.prx_Resp.Root.Add(lx_ErrResp.Root)
+                Try
+                    lx_ErrResp = XDocument.Load(lx_ResStream)
+                    Me.prx_Resp.Root.Add(lx_ErrResp.Root)
+                Catch ex As XmlException
+                    '# Telo chybove odpovedi neni XML (napr. HTML stranka) - zustava jen chybova zprava
+                End Try
             End If
         End If
+        If Not lx_Response Is Nothing Then lx_Response.Close()
 
     End Sub
 

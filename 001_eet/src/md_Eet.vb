@@ -19,7 +19,7 @@ Public Module md_Eet
             li_2 = as_Text.IndexOf(ControlChars.Lf)
             ' A CR immediately followed by LF counts as one two-character break. Any other CR or
             ' LF counts as one character.
-            If li_2 - li_1 = 1 Then
+            If li_1 >= 0 And li_2 - li_1 = 1 Then
                 li_Pos = li_1
                 li_Len = 2
             ElseIf li_1 >= 0 And li_2 >= 0 Then

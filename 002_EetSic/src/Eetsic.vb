@@ -199,11 +199,10 @@ Module EetSic
 
             rel_tmp = New XElement("EetSic")
             rel_tmp.SetAttributeValue("SNCert", pcl_eet.pp_SNCert)
-            ' Prostredi, Mod and prvni_zaslani are read unconditionally here. Output can only be
-            ' written when the input root carries all three.
-            rel_tmp.SetAttributeValue("Prostredi", rdoc_Vst.Root.Attribute("Prostredi").Value)
-            rel_tmp.SetAttributeValue("Mod", rdoc_Vst.Root.Attribute("Mod").Value)
-            rel_tmp.SetAttributeValue("prvni_zaslani", rdoc_Vst.Root.Attribute("prvni_zaslani").Value)
+            ' Prostredi, Mod and prvni_zaslani are copied when the input root carries them.
+            rel_tmp.SetAttributeValue("Prostredi", CStr(rdoc_Vst.Root.Attribute("Prostredi")))
+            rel_tmp.SetAttributeValue("Mod", CStr(rdoc_Vst.Root.Attribute("Mod")))
+            rel_tmp.SetAttributeValue("prvni_zaslani", CStr(rdoc_Vst.Root.Attribute("prvni_zaslani")))
             rel_tmp.Add(pcl_eet.pp_Trzba.Root)
             If rb_Res Then
                 'Je-li namespace eet - přepiš default na eet
@@ -228,9 +227,9 @@ Module EetSic
             If Not IsNothing(rdoc_Vst.Root.Attribute("SNCert")) Then
                 rel_tmp.SetAttributeValue("SNCert", rdoc_Vst.Root.Attribute("SNCert").Value)
             End If
-            rel_tmp.SetAttributeValue("Prostredi", rdoc_Vst.Root.Attribute("Prostredi").Value)
-            rel_tmp.SetAttributeValue("Mod", rdoc_Vst.Root.Attribute("Mod").Value)
-            rel_tmp.SetAttributeValue("prvni_zaslani", rdoc_Vst.Root.Attribute("prvni_zaslani").Value)
+            rel_tmp.SetAttributeValue("Prostredi", CStr(rdoc_Vst.Root.Attribute("Prostredi")))
+            rel_tmp.SetAttributeValue("Mod", CStr(rdoc_Vst.Root.Attribute("Mod")))
+            rel_tmp.SetAttributeValue("prvni_zaslani", CStr(rdoc_Vst.Root.Attribute("prvni_zaslani")))
             Dim rel_chyba As XElement = New XElement("ChybaSic")
             rel_chyba.SetAttributeValue("Msg", "Ve vstupním souboru nebyl nalezen element <Data>")
             rel_tmp.Add(rel_chyba)
