@@ -128,15 +128,15 @@ Public Class SendTests
         lx_Out = ProgramTests.RunEetSic(ProgramTests.Input(, "<Trzba xmlns=""" & ns.NamespaceName & """><Hlavicka /><Data " & ProgramTests.DataAttrs & " /><KontrolniKody /></Trzba>"))
         Assert.Single(lx_Out.Root.Element(ns + "Odpoved").Elements(ns + "Potvrzeni"))
 
-        lx_Out = ProgramTests.RunEetSic(ProgramTests.Input(, "<Polozky />"))
+        lx_Out = ProgramTests.RunEetSic(ProgramTests.Input("SNCert=""7E7E0001""", "<Polozky />"))
         Assert.Contains("<Data>", lx_Out.Root.Element("ChybaSic").Attribute("Msg").Value)
         Assert.Contains("ERR ES-0002", ProgramTests.RunLog)
     End Sub
 
     <Fact>
-    Public Sub Program_PlaygroundInInput_AfterSavedProduction_ReachesPlayground()
+    Public Sub Program_PlaygroundInInput_AfterSavedProduction_ReachesPlayground_RootWithoutMod()
         SaveKonf(False, "7E7E0001")
-        Dim lx_Out As XDocument = ProgramTests.RunEetSic(ProgramTests.Input())
+        Dim lx_Out As XDocument = ProgramTests.RunEetSic(ProgramTests.Input("SNCert=""7E7E0001"" Prostredi=""1"""))
         Assert.Equal("true", lx_Out.Root.Element(ns + "Odpoved").Element(ns + "Potvrzeni").Attribute("test").Value)
         Assert.True(New cl_Konfig().pp_Typ)
     End Sub

@@ -58,14 +58,14 @@ Public Class Frm_Konfig
 
         Dim prp_Subj As String
 
-        ' Keeps the text after "CN=" up to and including the comma and the character after it, so
-        ' "CN=Foo, O=Bar" gives "Foo, ". The issuer is cut the same way, then the expiry date is
+        ' Keeps the text after "CN=" up to the next comma and adds ", ", so "CN=Foo, O=Bar" and a
+        ' last "CN=Foo" both give "Foo, ". The issuer is cut the same way, then the expiry date is
         ' appended.
         prp_Subj = prcl_Cert.pp_Cert.Subject.Substring(prcl_Cert.pp_Cert.Subject.IndexOf("CN=") + 3)
-        prp_Subj = prp_Subj.Substring(0, prp_Subj.IndexOf(",") + 2)
+        prp_Subj = prp_Subj.Split(","c)(0) & ", "
         mf_TextCert = prp_Subj
         prp_Subj = prcl_Cert.pp_Cert.Issuer.Substring(prcl_Cert.pp_Cert.Issuer.IndexOf("CN=") + 3)
-        prp_Subj = prp_Subj.Substring(0, prp_Subj.IndexOf(",") + 2)
+        prp_Subj = prp_Subj.Split(","c)(0) & ", "
         mf_TextCert = mf_TextCert + prp_Subj + prcl_Cert.pp_Cert.NotAfter.ToShortDateString
     End Function
     Private Sub bt_Cancel_Click(sender As Object, e As EventArgs) Handles bt_Cancel.Click
