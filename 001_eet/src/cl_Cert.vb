@@ -4,7 +4,7 @@ Imports System.Security.Cryptography
 ''' <summary>Načtení certifikátu pro podepisování zpráv</summary>
 Public Class cl_Cert
    Private prc_Cert As X509Certificate2
-   Private prcl_Konf As cl_Konfig = New cl_Konfig()
+   Private prcl_Konf As cl_Konfig
 
    ''' <summary>Objekt Certifikátu</summary>
    Public ReadOnly Property pp_Cert() As X509Certificate2
@@ -24,7 +24,10 @@ Public Class cl_Cert
    ''' <summary>Nacteni certifikatu</summary>
    ''' <param name="ab_Typ">Pokud je True - certifikát se načte ihned</param>
    Public Sub New(ByVal ab_Typ As Boolean)
-      If ab_Typ Then sp_GetCert()
+      If ab_Typ Then
+         prcl_Konf = New cl_Konfig()
+         sp_GetCert()
+      End If
    End Sub
 
    ''' <summary>Najde nebo vybere certifikát</summary>
