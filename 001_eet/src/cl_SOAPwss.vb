@@ -156,8 +156,7 @@ Public Class cl_SoapWss
 
         '# Objekty
         Dim lxe_Tmp As XElement
-        Dim lguid_ns As Guid
-        Dim ls_ns As String
+        Dim ls_BodyId As String
 
         '# Jmena elementu
         ln_Id = lns_wsu.GetName("Id")
@@ -165,8 +164,7 @@ Public Class cl_SoapWss
         ln_BinarySecurityToken = lns_wsse.GetName("BinarySecurityToken")
 
         '# Id pro body
-        lguid_ns = Guid.NewGuid()
-        ls_ns = lguid_ns.ToString("N").ToUpper()
+        ls_BodyId = Guid.NewGuid().ToString("N").ToUpper()
 
         '# Základní skelet
         Me.prx_Msg =
@@ -186,7 +184,7 @@ Public Class cl_SoapWss
         lxe_Tmp = New XElement(prns_soap + "Body")
         lxe_Tmp.SetAttributeValue(XNamespace.Xmlns + "soap", Me.prns_soap.NamespaceName)
         lxe_Tmp.SetAttributeValue(XNamespace.Xmlns + "wsu", Me.prns_wsu.NamespaceName)
-        lxe_Tmp.SetAttributeValue(prns_wsu + "Id", "id-" + ls_ns)
+        lxe_Tmp.SetAttributeValue(prns_wsu + "Id", "id-" + ls_BodyId)
         Me.prx_Msg.Root.Add(lxe_Tmp)
         Me.prxe_Body = lxe_Tmp
 
@@ -278,30 +276,27 @@ Public Class cl_SoapWss
     '# *************************************************************************************************
     Public Sub sp_SignSoap()
         '# Reference
-        Dim ln_ns_soap_Reference As XName = XNamespace.Get("http://www.w3.org/2000/09/xmldsig#").GetName("Reference")
-        Dim ln_ns_soap_DigestValue As XName = XNamespace.Get("http://www.w3.org/2000/09/xmldsig#").GetName("DigestValue")
+        Dim ln_Reference As XName = XNamespace.Get("http://www.w3.org/2000/09/xmldsig#").GetName("Reference")
+        Dim ln_DigestValue As XName = XNamespace.Get("http://www.w3.org/2000/09/xmldsig#").GetName("DigestValue")
         '# SignatureValue
-        Dim ln_ns_soap_SignatureValue As XName = XNamespace.Get("http://www.w3.org/2000/09/xmldsig#").GetName("SignatureValue")
+        Dim ln_SignatureValue As XName = XNamespace.Get("http://www.w3.org/2000/09/xmldsig#").GetName("SignatureValue")
         '# Docas
-        Dim ln_ns_soap_Header As XName = XNamespace.Get("http://schemas.xmlsoap.org/soap/envelope/").GetName("Header")
+        Dim ln_Header As XName = XNamespace.Get("http://schemas.xmlsoap.org/soap/envelope/").GetName("Header")
 
         '# BinarySecurityToken vnoreni
-        Dim ln_ns_wsse_Security As XName = XNamespace.Get("http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-secext-1.0.xsd").GetName("Security")
-        Dim ln_ns_wsse_BinarySecurityToken As XName = XNamespace.Get("http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-secext-1.0.xsd").GetName("BinarySecurityToken")
+        Dim ln_Security As XName = XNamespace.Get("http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-secext-1.0.xsd").GetName("Security")
+        Dim ln_BinarySecurityToken As XName = XNamespace.Get("http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-secext-1.0.xsd").GetName("BinarySecurityToken")
 
         '# Digest
-        Dim lxsw_Doc As StringWriter = New StringWriter()
         Dim lxdc_Tform1 As XmlDsigExcC14NTransform = New XmlDsigExcC14NTransform()
-        Dim lxml_Doc As XmlDocument = New XmlDocument()
         Dim lxd_Body As XDocument = New XDocument()
         Dim lx_Data As XmlDocument
-        Dim ls_Data3 As String
+        Dim ls_Canonical As String
         Dim lsr_Reader As StreamReader
         Dim lax_Data As Byte()
         Dim ls_Signed As String
 
         '# Signed info
-        Dim lxdp_ins2exc_soap_tf As XmlNodeList
         Dim lxd_SInfo As XDocument
 
         '# DigestValue do SignedInfo/reference
@@ -309,28 +304,26 @@ Public Class cl_SoapWss
         lx_Data = sp_XLinqToXml(lxd_Body)
         lxdc_Tform1.LoadInput(lx_Data)
         lsr_Reader = New StreamReader(CType(lxdc_Tform1.GetOutput(), Stream))
-        ls_Data3 = lsr_Reader.ReadToEnd()
-        lax_Data = System.Text.Encoding.UTF8.GetBytes(ls_Data3)
+        ls_Canonical = lsr_Reader.ReadToEnd()
+        lax_Data = System.Text.Encoding.UTF8.GetBytes(ls_Canonical)
         ls_Signed = sf_HashSHA256m(lax_Data)
-        Me.prxe_SignedInfo.Elements(ln_ns_soap_Reference).Elements(ln_ns_soap_DigestValue)(0).Value = ls_Signed
+        Me.prxe_SignedInfo.Elements(ln_Reference).Elements(ln_DigestValue)(0).Value = ls_Signed
 
         '# Prevod sign info
-        lx_Data = sp_XLinqToXml(Me.prx_Msg)
-        lxdp_ins2exc_soap_tf = lx_Data.GetElementsByTagName("SignedInfo", Me.prns_ds.NamespaceName)
         lxd_SInfo = New XDocument()
         lxd_SInfo.Add(Me.prxe_SignedInfo)
         lx_Data = sp_XLinqToXml(lxd_SInfo)
         lxdc_Tform1.InclusiveNamespacesPrefixList = "soap"
         lxdc_Tform1.LoadInput(lx_Data)
         lsr_Reader = New StreamReader(CType(lxdc_Tform1.GetOutput(), Stream))
-        ls_Data3 = lsr_Reader.ReadToEnd()
-        lax_Data = System.Text.Encoding.UTF8.GetBytes(ls_Data3)
+        ls_Canonical = lsr_Reader.ReadToEnd()
+        lax_Data = System.Text.Encoding.UTF8.GetBytes(ls_Canonical)
         lax_Data = sf_HashSHA256B(lax_Data)
         ls_Signed = sf_SignRSASHA256(lax_Data)
-        Me.prxe_Signature.Elements(ln_ns_soap_SignatureValue)(0).Value = ls_Signed
+        Me.prxe_Signature.Elements(ln_SignatureValue)(0).Value = ls_Signed
 
         '# Vkladani certifikatu
-        Me.prx_Msg.Root.Elements(ln_ns_soap_Header).Elements(ln_ns_wsse_Security).Elements(ln_ns_wsse_BinarySecurityToken)(0).Value = Convert.ToBase64String(Me.pro_Cert.GetRawCertData())
+        Me.prx_Msg.Root.Elements(ln_Header).Elements(ln_Security).Elements(ln_BinarySecurityToken)(0).Value = Convert.ToBase64String(Me.pro_Cert.GetRawCertData())
     End Sub
 
     '# *************************************************************************************************
@@ -344,11 +337,11 @@ Public Class cl_SoapWss
         Dim ls_Cert As String
 
         '# XMLDoc a XMLDsig
-        Dim lxr_Body As XElement
+        Dim lxr_SignedInfo As XElement
         Dim lxd_Body As XDocument
         Dim lx_Data As XmlDocument
         Dim lxdc_Tform1 As XmlDsigExcC14NTransform
-        Dim ls_Data3 As String
+        Dim ls_Canonical As String
 
         '# Vypocty
         Dim lax_Data As Byte()
@@ -399,7 +392,7 @@ Public Class cl_SoapWss
             End If
 
             '# SignedInfo - body
-            lxr_Body = Me.prx_Resp.Elements(ln_Envelope).Elements(ln_Header).Elements(ln_Security).Elements(ln_Signature).Elements(ln_SignedInfo)(0)
+            lxr_SignedInfo = Me.prx_Resp.Elements(ln_Envelope).Elements(ln_Header).Elements(ln_Security).Elements(ln_Signature).Elements(ln_SignedInfo)(0)
 
             '# Body
             lxd_Body = New XDocument()
@@ -411,20 +404,20 @@ Public Class cl_SoapWss
             lx_Data = sp_XLinqToXml(lxd_Body)
             lxdc_Tform1.LoadInput(lx_Data)
             lsr_Reader = New StreamReader(CType(lxdc_Tform1.GetOutput(), Stream))
-            ls_Data3 = lsr_Reader.ReadToEnd()
-            lax_Data = System.Text.Encoding.UTF8.GetBytes(ls_Data3)
+            ls_Canonical = lsr_Reader.ReadToEnd()
+            lax_Data = System.Text.Encoding.UTF8.GetBytes(ls_Canonical)
             ls_Signed = sf_HashSHA256m(lax_Data)
 
             '# DigestValue
             lxr_DigValue =
-                        (From lxe_Elem In lxr_Body.Descendants(prns_ds + "Reference")
+                        (From lxe_Elem In lxr_SignedInfo.Descendants(prns_ds + "Reference")
                             Where lxe_Elem.Attribute("URI").Value = "#" + lxd_Body.Root.Attribute(prns_wsu + "Id").Value)(0)
 
             prb_IsErrSign = Not lb_Valid
 
             '# Overeni SignatureValue nad SignedInfo
-            lxe_SInfo = New XElement(lxr_Body)
-            For Each lxa_Ns In lxr_Body.Ancestors().Attributes().Where(Function(a) a.IsNamespaceDeclaration)
+            lxe_SInfo = New XElement(lxr_SignedInfo)
+            For Each lxa_Ns In lxr_SignedInfo.Ancestors().Attributes().Where(Function(a) a.IsNamespaceDeclaration)
                 If lxe_SInfo.Attribute(lxa_Ns.Name) Is Nothing Then
                     lxe_SInfo.SetAttributeValue(lxa_Ns.Name, lxa_Ns.Value)
                 End If
@@ -432,17 +425,17 @@ Public Class cl_SoapWss
             lxd_SInfo = New XDocument()
             lxd_SInfo.Add(lxe_SInfo)
             lxdc_Tform2 = New XmlDsigExcC14NTransform()
-            lxa_Prefix = lxr_Body.Elements(prns_ds + "CanonicalizationMethod").Elements(prns_ec + "InclusiveNamespaces").Attributes("PrefixList").FirstOrDefault()
+            lxa_Prefix = lxr_SignedInfo.Elements(prns_ds + "CanonicalizationMethod").Elements(prns_ec + "InclusiveNamespaces").Attributes("PrefixList").FirstOrDefault()
             If Not lxa_Prefix Is Nothing Then
                 lxdc_Tform2.InclusiveNamespacesPrefixList = lxa_Prefix.Value
             End If
             lx_Data = sp_XLinqToXml(lxd_SInfo)
             lxdc_Tform2.LoadInput(lx_Data)
             lsr_Reader = New StreamReader(CType(lxdc_Tform2.GetOutput(), Stream))
-            ls_Data3 = lsr_Reader.ReadToEnd()
-            lax_Data = System.Text.Encoding.UTF8.GetBytes(ls_Data3)
+            ls_Canonical = lsr_Reader.ReadToEnd()
+            lax_Data = System.Text.Encoding.UTF8.GetBytes(ls_Canonical)
             lax_Data = sf_HashSHA256B(lax_Data)
-            lxe_SigValue = lxr_Body.Parent.Elements(ln_SignatureValue).FirstOrDefault()
+            lxe_SigValue = lxr_SignedInfo.Parent.Elements(ln_SignatureValue).FirstOrDefault()
             lb_SigValid = False
             If Not lxe_SigValue Is Nothing Then
                 lb_SigValid = CBool(sf_VerifyRSASHA256(lax_Data, Convert.FromBase64String(lxe_SigValue.Value)))
@@ -502,7 +495,7 @@ Public Class cl_SoapWss
 
     '# Podepise zadana data X509 certifikatem
     Public Function sf_SignRSASHA256(ByRef ab_Data As Byte()) As String
-        Dim ab_Sign As Byte()
+        Dim lax_Sign As Byte()
 
         Dim lx_RSA As RSACryptoServiceProvider
         Dim lx_Formatter As RSAPKCS1SignatureFormatter
@@ -519,10 +512,10 @@ Public Class cl_SoapWss
         '# Podepis obsah
         lx_Formatter = New RSAPKCS1SignatureFormatter(lx_RSA)
         lx_Formatter.SetHashAlgorithm("SHA256")
-        ab_Sign = lx_Formatter.CreateSignature(ab_Data)
+        lax_Sign = lx_Formatter.CreateSignature(ab_Data)
 
         '# Navrat
-        Return Convert.ToBase64String(ab_Sign)
+        Return Convert.ToBase64String(lax_Sign)
     End Function
 
     '# Overi podpis zadanych dat
@@ -674,16 +667,12 @@ Public Class cl_SoapWss
         Dim lx_ResStream As Stream
         Dim lx_ErrResp As XDocument
 
-        '# Konstanty
-        Dim li_ReconInterval = 0
-        Dim li_ReconCount = 4
-
         '# Telo zpravy
         ls_Msg = Me.prx_Msg.ToString(SaveOptions.DisableFormatting)
         lax_Msg = Encoding.UTF8.GetBytes(ls_Msg)
 
         '# nastaveni protokolu TLS 1,2
-        System.Net.ServicePointManager.SecurityProtocol = 3072
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         '# Hlavicka
         lx_Request = WebRequest.Create(Me.prs_Url)
