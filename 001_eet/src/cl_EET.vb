@@ -361,7 +361,6 @@ Public Class cl_EET
     Private Sub mp_MakeBKP()
         Dim lb_Pom As Byte
         Dim li_Cnt As Integer
-        Dim ls_hex As String
         Dim lby_hash As Byte() = Nothing
 
         If prs_PKP IsNot Nothing AndAlso prs_PKP.Length > 0 Then
@@ -369,8 +368,6 @@ Public Class cl_EET
             ' first, as sp_CountKK does.
             lby_hash = prcl_SoapWss.sf_HashSHA1B(Convert.FromBase64String(prs_PKP))
             prs_BKP = ""
-            lb_Pom = 7
-            ls_hex = lb_Pom.ToString("X2")
             li_Cnt = 0
             For Each lb_Pom In lby_hash
                 prs_BKP = prs_BKP + lb_Pom.ToString("X2")

@@ -14,7 +14,6 @@ Public Class cl_Konfig
    Private prd_CertInfo As Date
    Private prs_VydCert As String
    Private prs_EetUri As String
-   Private prcl_Konf As cl_Konfig
 
    Public Property pp_Typ As Boolean
       Get
@@ -111,7 +110,7 @@ Public Class cl_Konfig
 
    ''' <summary>Načte konfiguraci z registrů</summary>
    Public Overridable Sub sp_LoadKonf()
-      Dim lcr_Key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\EVBELIA.INF.CZ\EET")
+      Dim lcr_Key As RegistryKey = Registry.CurrentUser.CreateSubKey(md_Eet.CS_RegKey)
       prb_Typ = (lcr_Key.GetValue("Typ", 0) = 1)
       prb_Mod = (lcr_Key.GetValue("Mod", 1) = 1)
       prs_SNCert = lcr_Key.GetValue("SNCert")
@@ -124,7 +123,7 @@ Public Class cl_Konfig
    ''' <summary>Uloží konfiguraci do registrů</summary>
    Public Overridable Sub sp_SaveKonf()
       If prb_Zapis Then
-         Dim lcr_Key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\EVBELIA.INF.CZ\EET")
+         Dim lcr_Key As RegistryKey = Registry.CurrentUser.CreateSubKey(md_Eet.CS_RegKey)
          lcr_Key.SetValue("Typ", IIf(prb_Typ, 1, 0), RegistryValueKind.DWord)
          lcr_Key.SetValue("Mod", IIf(prb_Mod, 1, 0), RegistryValueKind.DWord)
          If prs_SNCert IsNot Nothing Then lcr_Key.SetValue("SNCert", prs_SNCert, RegistryValueKind.String)

@@ -8,28 +8,28 @@ Public Module md_Eet
     Public Sub sp_ZapisLog(ByVal as_Text As String, Optional ByVal as_ErrKod As String = "", Optional ByVal ab_Error As Boolean = False)
         Dim lb_First As Boolean = True
         Dim ls_LogFile As String = pbs_LogAdr & pbs_LogFile
-        Dim li_1 As Integer
-        Dim li_2 As Integer
+        Dim li_Cr As Integer
+        Dim li_Lf As Integer
         Dim li_Pos As Integer
         Dim li_Len As Int16
 
         'Rozdělování stringu
         Do
-            li_1 = as_Text.IndexOf(ControlChars.Cr)
-            li_2 = as_Text.IndexOf(ControlChars.Lf)
+            li_Cr = as_Text.IndexOf(ControlChars.Cr)
+            li_Lf = as_Text.IndexOf(ControlChars.Lf)
             ' A CR immediately followed by LF counts as one two-character break. Any other CR or
             ' LF counts as one character.
-            If li_1 >= 0 And li_2 - li_1 = 1 Then
-                li_Pos = li_1
+            If li_Cr >= 0 And li_Lf - li_Cr = 1 Then
+                li_Pos = li_Cr
                 li_Len = 2
-            ElseIf li_1 >= 0 And li_2 >= 0 Then
-                li_Pos = Math.Min(li_1, li_2)
+            ElseIf li_Cr >= 0 And li_Lf >= 0 Then
+                li_Pos = Math.Min(li_Cr, li_Lf)
                 li_Len = 1
-            ElseIf li_1 < 0 And li_2 < 0 Then
+            ElseIf li_Cr < 0 And li_Lf < 0 Then
                 li_Pos = -1
                 li_Len = 0
             Else
-                li_Pos = Math.Max(li_1, li_2)
+                li_Pos = Math.Max(li_Cr, li_Lf)
                 li_Len = 1
             End If
             ' Only the first line gets the timestamp and error code. Continuation lines are padded
