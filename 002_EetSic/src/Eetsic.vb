@@ -24,13 +24,13 @@ Module EetSic
                 End If
                 If Left(rrgx_res.Groups("Par").Value, 2).ToLower = "in" Then
                     If rrgx_res.Groups("Par").Value.Length > 2 Then
-                        prs_FileIn = (rrgx_res.Groups("Par").Value.Substring(2))
+                        prs_FileIn = rrgx_res.Groups("Par").Value.Substring(2)
                     Else
                         rs_ParDir = "in"
                     End If
                 ElseIf Left(rrgx_res.Groups("Par").Value, 2).ToLower = "od" Then
                     If rrgx_res.Groups("Par").Value.Length > 2 Then
-                        prs_FileOut = (rrgx_res.Groups("Par").Value.Substring(2))
+                        prs_FileOut = rrgx_res.Groups("Par").Value.Substring(2)
                     Else
                         rs_ParDir = "od"
                     End If
@@ -65,7 +65,7 @@ Module EetSic
 
     Private Sub mp_SendEet()
         Dim rdoc_Vst As System.Xml.Linq.XDocument
-        Dim rdoc_tmp As System.Xml.Linq.XDocument
+        Dim rdoc_Trzba As System.Xml.Linq.XDocument
         Dim rs_Chyba As String = Nothing
         Dim rel_tmp As System.Xml.Linq.XElement
         Dim ratr_tmp As System.Xml.Linq.XAttribute
@@ -84,7 +84,7 @@ Module EetSic
         Using rxr_Vst As System.Xml.XmlReader = System.Xml.XmlReader.Create(prs_FileIn, rset_xml)
             rdoc_Vst = System.Xml.Linq.XDocument.Load(rxr_Vst)
         End Using
-        rdoc_tmp = Nothing
+        rdoc_Trzba = Nothing
 
         ' Lookup order: Data without a namespace, then Data in the trzba namespace, then a whole
         ' Trzba element (namespaced, then not) copied into its own document.
@@ -95,17 +95,17 @@ Module EetSic
         End If
         If rel_tmp Is Nothing Then
             'Předáváno celé Trzba z namespace trzba
-            rdoc_tmp = New System.Xml.Linq.XDocument
-            rdoc_tmp.Add(rdoc_Vst.Root.Element(eet.md_Eet.pbns_Trzba + "Trzba"))
+            rdoc_Trzba = New System.Xml.Linq.XDocument
+            rdoc_Trzba.Add(rdoc_Vst.Root.Element(eet.md_Eet.pbns_Trzba + "Trzba"))
             ' Adding Nothing to an XDocument adds nothing, so Root stays Nothing when no Trzba was
             ' found.
-            If rdoc_tmp.Root Is Nothing Then
+            If rdoc_Trzba.Root Is Nothing Then
                 'Předáváno celé trzba
-                rdoc_tmp.Add(rdoc_Vst.Root.Element("Trzba"))
+                rdoc_Trzba.Add(rdoc_Vst.Root.Element("Trzba"))
             End If
-            If Not rdoc_tmp.Root Is Nothing Then
+            If Not rdoc_Trzba.Root Is Nothing Then
                 'Nalezen element Trzba
-                rel_tmp = rdoc_tmp.Root.Element(rdoc_tmp.Root.Name.Namespace + "Data")
+                rel_tmp = rdoc_Trzba.Root.Element(rdoc_Trzba.Root.Name.Namespace + "Data")
             End If
         End If
 
@@ -174,8 +174,8 @@ Module EetSic
 
             ' The whole Trzba document is handed over when it was found that way. Otherwise only
             ' the Data element is.
-            If Not rdoc_tmp Is Nothing Then
-                pcl_eet.pp_Trzba = rdoc_tmp
+            If Not rdoc_Trzba Is Nothing Then
+                pcl_eet.pp_Trzba = rdoc_Trzba
             Else
                 pcl_eet.pp_Data = rel_tmp
             End If

@@ -56,17 +56,17 @@ Public Class Frm_Konfig
     End Sub
     Private Function mf_TextCert() As String
 
-        Dim prp_Subj As String
+        Dim ls_Name As String
 
         ' Keeps the text after "CN=" up to the next comma and adds ", ", so "CN=Foo, O=Bar" and a
         ' last "CN=Foo" both give "Foo, ". The issuer is cut the same way, then the expiry date is
         ' appended.
-        prp_Subj = prcl_Cert.pp_Cert.Subject.Substring(prcl_Cert.pp_Cert.Subject.IndexOf("CN=") + 3)
-        prp_Subj = prp_Subj.Split(","c)(0) & ", "
-        mf_TextCert = prp_Subj
-        prp_Subj = prcl_Cert.pp_Cert.Issuer.Substring(prcl_Cert.pp_Cert.Issuer.IndexOf("CN=") + 3)
-        prp_Subj = prp_Subj.Split(","c)(0) & ", "
-        mf_TextCert = mf_TextCert + prp_Subj + prcl_Cert.pp_Cert.NotAfter.ToShortDateString
+        ls_Name = prcl_Cert.pp_Cert.Subject.Substring(prcl_Cert.pp_Cert.Subject.IndexOf("CN=") + 3)
+        ls_Name = ls_Name.Split(","c)(0) & ", "
+        mf_TextCert = ls_Name
+        ls_Name = prcl_Cert.pp_Cert.Issuer.Substring(prcl_Cert.pp_Cert.Issuer.IndexOf("CN=") + 3)
+        ls_Name = ls_Name.Split(","c)(0) & ", "
+        mf_TextCert = mf_TextCert + ls_Name + prcl_Cert.pp_Cert.NotAfter.ToShortDateString
     End Function
     Private Sub bt_Cancel_Click(sender As Object, e As EventArgs) Handles bt_Cancel.Click
         ' Puts back the serial number read at load and saves it, undoing any change to pp_SNCert
